@@ -645,6 +645,55 @@ Partial Public Class CTService
         End Try
 
     End Sub
+    ''' <summary>
+    ''' Answers the packet just captured, on the device it came from: a DNS query for a refused
+    ''' name gets a fake answer, TCP to the redirect address gets the block page, and a ClientHello
+    ''' naming a refused server gets both sides reset.
+    ''' </summary>
+    Shared Sub packetHandler(ByVal deviceNumber As Integer)
+        Try
+            Dim packet As Packet = currentPackets(deviceNumber)
+            If packet.Ethernet.EtherType <> EthernetType.IpV4 Then
+                Exit Sub
+            End If
+            Dim ip As IpV4Datagram = packet.Ethernet.IpV4
+
+            If ip.Protocol = IpV4Protocol.Udp Then
+                ' Responses get nothing, the service's own fake answers among them.
+                Dim dns As DnsDatagram = ip.Udp.Dns
+                If dns.IsQuery AndAlso dns.Queries.Count > 0 Then
+                    Dim domain As String = dns.Queries(0).DomainName.ToString()
+                    If Not inspectDomain(domain) Then
+                        packetCommunicator(deviceNumber).SendPacket(DNSSendFakeAnswer(packet, domain))
+                    End If
+                End If
+            ElseIf ip.Protocol = IpV4Protocol.Tcp Then
+                Dim tcp As TcpDatagram = ip.Tcp
+                If ip.Destination.ToString() = "10.20.30.42" Then
+                    ' The hosts section and the fake answers send blocked sites here. The SYN is
+                    ' accepted, and the request gets the block page and the close.
+                    If tcp.ControlBits.HasFlag(TcpControlBits.Synchronize) Then
+                        packetCommunicator(deviceNumber).SendPacket(BuildServerSynAck(packet))
+                    ElseIf tcp.Payload.Length > 0 Then
+                        packetCommunicator(deviceNumber).SendPacket(BuildServerAck(packet))
+                        packetCommunicator(deviceNumber).SendPacket(BuildServerHTTPOK(packet))
+                        packetCommunicator(deviceNumber).SendPacket(BuildServerFin(packet))
+                    End If
+                ElseIf tcp.SourcePort = 443 And tcp.ControlBits.HasFlag(TcpControlBits.Synchronize Or TcpControlBits.Acknowledgment) Then
+                    ' The server's sequence, which BuildServerReset continues from.
+                    lastSeq = tcp.SequenceNumber
+                ElseIf tcp.DestinationPort = 443 And tcp.Payload.Length > 0 Then
+                    ' The ClientHello names its server in clear.
+                    If Not inspectDomain(tcp.Payload.Decode(System.Text.Encoding.ASCII)) Then
+                        packetCommunicator(deviceNumber).SendPacket(BuildClientReset(packet))
+                        packetCommunicator(deviceNumber).SendPacket(BuildServerReset(packet))
+                    End If
+                End If
+            End If
+        Catch E As Exception
+            writeError(E)
+        End Try
+    End Sub
     Shared Function DNSSendFakeAnswer(ByVal packet As Packet, ByVal domain As String) As Packet
         Dim ethernetLayer1 As New EthernetLayer
         Dim ipV4Layer1 As New IpV4Layer
