@@ -22,6 +22,12 @@ Namespace Core
         ''' <summary>
         ''' A new list on each call, so that adapters added since the last call are in it.
         ''' </summary>
+        Public ReadOnly Property Name As String
+            Get
+                Return device.Name
+            End Get
+        End Property
+
         Public Shared ReadOnly Property AllLocalMachine As ReadOnlyCollection(Of LivePacketDevice)
             Get
                 Return LibPcapLiveDeviceList.[New]().Select(Function(d) New LivePacketDevice(d)).ToList().AsReadOnly()
@@ -32,15 +38,16 @@ Namespace Core
         ''' A device that can't be opened throws InvalidOperationException.
         ''' </summary>
         Public Function Open(ByVal snapshotLength As Integer, ByVal attributes As PacketDeviceOpenAttributes, ByVal readTimeout As Integer) As PacketCommunicator
-            Dim mode As DeviceModes = DeviceModes.None
-            If attributes.HasFlag(PacketDeviceOpenAttributes.Promiscuous) Then mode = mode Or DeviceModes.Promiscuous
-            If attributes.HasFlag(PacketDeviceOpenAttributes.MaximumResponsiveness) Then mode = mode Or DeviceModes.MaxResponsiveness
+            ' MaximumResponsiveness hands each packet on at once: libpcap's immediate mode.
+            Dim configuration As New DeviceConfiguration With {.Snaplen = snapshotLength, .ReadTimeout = readTimeout,
+                .Mode = If(attributes.HasFlag(PacketDeviceOpenAttributes.Promiscuous), DeviceModes.Promiscuous, DeviceModes.None),
+                .Immediate = attributes.HasFlag(PacketDeviceOpenAttributes.MaximumResponsiveness)}
             Try
-                device.Open(New DeviceConfiguration With {.Snaplen = snapshotLength, .Mode = mode, .ReadTimeout = readTimeout})
+                device.Open(configuration)
             Catch e As PcapException
                 Throw New InvalidOperationException(e.Message, e)
             End Try
-            Return New PacketCommunicator(device)
+            Return New PacketCommunicator(device, readTimeout)
         End Function
     End Class
 
@@ -68,10 +75,18 @@ Namespace Core
     End Class
 
     Public Class PacketCommunicator
+        ''' <summary>
+        ''' libpcap on Linux goes on waiting past the read timeout, so ReceivePacket waits for it
+        ''' itself, through SharpPcap's own poll of the device.
+        ''' </summary>
+        Private Shared ReadOnly pollFileDescriptor As Reflection.MethodInfo =
+            GetType(PcapDevice).GetMethod("PollFileDescriptor", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         Private ReadOnly device As LibPcapLiveDevice
+        Private ReadOnly readTimeout As Integer
 
-        Friend Sub New(ByVal device As LibPcapLiveDevice)
+        Friend Sub New(ByVal device As LibPcapLiveDevice, ByVal readTimeout As Integer)
             Me.device = device
+            Me.readTimeout = readTimeout
         End Sub
 
         ''' <summary>
@@ -103,6 +118,9 @@ Namespace Core
         Public Function ReceivePacket(ByRef packet As Packet) As PacketCommunicatorReceiveResult
             Dim header As IntPtr
             Dim data As IntPtr
+            If readTimeout > 0 AndAlso Not pollFileDescriptor.Invoke(device, {readTimeout}) Then
+                Return PacketCommunicatorReceiveResult.Timeout
+            End If
             Select Case device.GetNextPacketPointers(header, data)
                 Case 1
                     Dim pcapHeader As PcapHeader = PcapHeader.FromPointer(header, TimestampResolution.Microsecond)
