@@ -19,15 +19,15 @@ Namespace Core
             Me.device = device
         End Sub
 
-        ''' <summary>
-        ''' A new list on each call, so that adapters added since the last call are in it.
-        ''' </summary>
         Public ReadOnly Property Name As String
             Get
                 Return device.Name
             End Get
         End Property
 
+        ''' <summary>
+        ''' A new list on each call, so that adapters added since the last call are in it.
+        ''' </summary>
         Public Shared ReadOnly Property AllLocalMachine As ReadOnlyCollection(Of LivePacketDevice)
             Get
                 Return LibPcapLiveDeviceList.[New]().Select(Function(d) New LivePacketDevice(d)).ToList().AsReadOnly()
@@ -40,7 +40,6 @@ Namespace Core
         Public Function Open(ByVal snapshotLength As Integer, ByVal attributes As PacketDeviceOpenAttributes, ByVal readTimeout As Integer) As PacketCommunicator
             ' MaximumResponsiveness hands each packet on at once: libpcap's immediate mode.
             Dim configuration As New DeviceConfiguration With {.Snaplen = snapshotLength, .ReadTimeout = readTimeout,
-                .Mode = If(attributes.HasFlag(PacketDeviceOpenAttributes.Promiscuous), DeviceModes.Promiscuous, DeviceModes.None),
                 .Immediate = attributes.HasFlag(PacketDeviceOpenAttributes.MaximumResponsiveness)}
             Try
                 device.Open(configuration)
@@ -53,7 +52,6 @@ Namespace Core
 
     <Flags()> Public Enum PacketDeviceOpenAttributes
         None = 0
-        Promiscuous = 1
         MaximumResponsiveness = 16
     End Enum
 
@@ -123,10 +121,9 @@ Namespace Core
             End If
             Select Case device.GetNextPacketPointers(header, data)
                 Case 1
-                    Dim pcapHeader As PcapHeader = PcapHeader.FromPointer(header, TimestampResolution.Microsecond)
-                    Dim bytes(CInt(pcapHeader.CaptureLength) - 1) As Byte
+                    Dim bytes(CInt(PcapHeader.FromPointer(header, TimestampResolution.Microsecond).CaptureLength) - 1) As Byte
                     Marshal.Copy(data, bytes, 0, bytes.Length)
-                    packet = New Packet(bytes, pcapHeader.Timeval.Date)
+                    packet = New Packet(bytes)
                     Return PacketCommunicatorReceiveResult.Ok
                 Case 0
                     Return PacketCommunicatorReceiveResult.Timeout

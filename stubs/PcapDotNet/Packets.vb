@@ -16,11 +16,9 @@ Namespace Packets
 
     Public Class Packet
         Friend ReadOnly Data() As Byte
-        Public ReadOnly Property Timestamp As DateTime
 
-        Public Sub New(ByVal data() As Byte, ByVal timestamp As DateTime)
+        Friend Sub New(ByVal data() As Byte)
             Me.Data = data
-            Me.Timestamp = timestamp
         End Sub
 
         Public ReadOnly Property Ethernet As EthernetDatagram
@@ -90,13 +88,14 @@ Namespace Packets
 
         ''' <summary>
         ''' Writes the layers from the last to the first, so that each knows its payload's length.
+        ''' The frame keeps no timestamp.
         ''' </summary>
         Public Function Build(ByVal timestamp As DateTime) As Packet
             Dim data() As Byte = {}
             For i = layers.Length - 1 To 0 Step -1
                 data = layers(i).Write(data, If(i > 0, layers(i - 1), Nothing), If(i < layers.Length - 1, layers(i + 1), Nothing))
             Next
-            Return New Packet(data, timestamp)
+            Return New Packet(data)
         End Function
     End Class
 
