@@ -61,19 +61,19 @@ Namespace Packets.Dns
 
     Public Class DnsQueryResourceRecord
         Public ReadOnly Property DomainName As DnsDomainName
-        Public ReadOnly Property DnsType As DnsType
-        Public ReadOnly Property DnsClass As DnsClass
+        Private ReadOnly type As DnsType
+        Private ReadOnly dnsClass As DnsClass
 
         Public Sub New(ByVal domainName As DnsDomainName, ByVal type As DnsType, ByVal dnsClass As DnsClass)
             Me.DomainName = domainName
-            Me.DnsType = type
-            Me.DnsClass = dnsClass
+            Me.type = type
+            Me.dnsClass = dnsClass
         End Sub
 
         Friend Overridable Function ToBytes() As Byte()
             Dim data() As Byte = New Byte(3) {}
-            Bytes.PutWord(data, 0, DnsType)
-            Bytes.PutWord(data, 2, DnsClass)
+            Bytes.PutWord(data, 0, type)
+            Bytes.PutWord(data, 2, dnsClass)
             Return DomainName.ToBytes().Concat(data).ToArray()
         End Function
     End Class

@@ -51,7 +51,11 @@ Namespace Packets
         End Function
 
         Friend Function ToArray() As Byte()
-            Return Buffer.Skip(Offset).Take(Length).ToArray()
+            Return Slice(0, Length)
+        End Function
+
+        Friend Function Slice(ByVal at As Integer, ByVal count As Integer) As Byte()
+            Return Buffer.Skip(Offset + at).Take(count).ToArray()
         End Function
 
         Friend Function Word(ByVal at As Integer) As UShort
@@ -143,7 +147,7 @@ Namespace Packets.Ethernet
         End Sub
 
         Friend Sub New(ByVal data As Datagram, ByVal at As Integer)
-            Bytes = data.Buffer.Skip(data.Offset + at).Take(6).ToArray()
+            Bytes = data.Slice(at, 6)
         End Sub
 
         Public Overrides Function ToString() As String
@@ -216,7 +220,7 @@ Namespace Packets.IpV4
         End Sub
 
         Friend Sub New(ByVal data As Datagram, ByVal at As Integer)
-            Bytes = data.Buffer.Skip(data.Offset + at).Take(4).ToArray()
+            Bytes = data.Slice(at, 4)
         End Sub
 
         Public Overrides Function ToString() As String
@@ -284,6 +288,15 @@ Namespace Packets.IpV4
             End Get
         End Property
 
+        ''' <summary>
+        ''' Up to the total length, which leaves out the Ethernet padding.
+        ''' </summary>
+        Private ReadOnly Property PayloadLength As Integer
+            Get
+                Return Math.Min(Length, Word(2)) - HeaderLength
+            End Get
+        End Property
+
         Public ReadOnly Property Identification As UShort
             Get
                 Return Word(4)
@@ -313,13 +326,13 @@ Namespace Packets.IpV4
         ''' </summary>
         Public ReadOnly Property Tcp As TcpDatagram
             Get
-                Return New TcpDatagram(Buffer, Offset + HeaderLength, Math.Min(Length, Word(2)) - HeaderLength)
+                Return New TcpDatagram(Buffer, Offset + HeaderLength, PayloadLength)
             End Get
         End Property
 
         Public ReadOnly Property Udp As UdpDatagram
             Get
-                Return New UdpDatagram(Buffer, Offset + HeaderLength, Math.Min(Length, Word(2)) - HeaderLength)
+                Return New UdpDatagram(Buffer, Offset + HeaderLength, PayloadLength)
             End Get
         End Property
     End Class
