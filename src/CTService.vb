@@ -249,19 +249,20 @@ Partial Public Class CTService
         engine()
     End Sub
     ''' <summary>
-    ''' Returns False only when the domain matches a block pattern and no exception pattern. It
-    ''' returns True when nothing matches, when the list is empty, and when matching throws.
+    ''' Returns False only when the domain matches a block pattern and no exception pattern. A
+    ''' pattern matches the whole name or its end after a dot, and only its "*" stands for any text.
+    ''' It returns True when nothing matches, when the list is empty, and when matching throws.
     ''' </summary>
     Shared Function inspectDomain(ByVal domain As String) As Boolean
         Try
             domain = domain.ToLower()
             For Each host In finalSiteBlockList
-                If Not String.IsNullOrEmpty(host) And Not StrComp(domain, "focuslock.example") = 0 And Regex.IsMatch(domain, "(www.)?" + host) Then
+                If Not String.IsNullOrEmpty(host) And Not StrComp(domain, "focuslock.example") = 0 And Regex.IsMatch(domain, "(^|\.)(www\.)?" + Regex.Escape(host).Replace("\(\.\*\)", "(.*)") + "$") Then
                     If exceptionsEnabled = 1 Then
                         For Each exception In finalExceptionList
                             ' Exceptions are consulted only after a block pattern has matched, and
                             ' only while exceptionsEnabled is 1.
-                            If Not String.IsNullOrEmpty(exception) And Regex.IsMatch(domain, "(www.)?" + exception) Then
+                            If Not String.IsNullOrEmpty(exception) And Regex.IsMatch(domain, "(^|\.)(www\.)?" + Regex.Escape(exception).Replace("\(\.\*\)", "(.*)") + "$") Then
                                 Return True
                             End If
                         Next
@@ -433,43 +434,43 @@ Partial Public Class CTService
         ' so lockTime must also be Unix seconds in UTC.
         Dim unixNow As Integer = (UTCdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds
         Try 'This entire function checks what should be blocked.
-            ' New lists are assigned rather than cleared. A reader iterating the previous list on
-            ' another thread keeps its own reference instead of seeing the list change under it.
-            finalSiteBlockList = New List(Of String)
-            finalAppsBlockList = New List(Of String)
+            ' New lists are filled here and assigned only when full. A reader iterating the previous
+            ' list on another thread keeps its own reference instead of seeing the list change under it.
+            Dim siteBlockList As New List(Of String)
+            Dim appsBlockList As New List(Of String)
             ' In timer mode the schedule is ignored, even after the lock expires. timerGroups may
             ' hold several letters, so "AC" blocks groups A and C together.
             If timerEnabled = 1 Then
                 If lockTime > unixNow Then
                     If timerGroups.Contains("A") Then
                         For Each site As String In sitesGA
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGA
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     End If
 
                     If timerGroups.Contains("B") Then
                         For Each site As String In sitesGB
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGB
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     End If
 
                     If timerGroups.Contains("C") Then
                         For Each site As String In sitesGC
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGC
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     End If
                 Else
-                    finalSiteBlockList.Clear()
-                    finalAppsBlockList.Clear()
+                    siteBlockList.Clear()
+                    appsBlockList.Clear()
                 End If
             Else
                 ' getState returns 0 on no match or error, which falls to Case Else and blocks
@@ -479,31 +480,33 @@ Partial Public Class CTService
                 Select Case state
                     Case 1
                         For Each site As String In sitesGA
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGA
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     Case 2
                         For Each site As String In sitesGB
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGB
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     Case 3
                         For Each site As String In sitesGC
-                            finalSiteBlockList.Add(site)
+                            siteBlockList.Add(site)
                         Next
                         For Each app In appsGC
-                            finalAppsBlockList.Add(app)
+                            appsBlockList.Add(app)
                         Next
                     Case Else
-                        finalSiteBlockList.Clear()
-                        finalAppsBlockList.Clear()
+                        siteBlockList.Clear()
+                        appsBlockList.Clear()
                 End Select
 
             End If
+            finalSiteBlockList = siteBlockList
+            finalAppsBlockList = appsBlockList
         Catch E As Exception
             writeError(E)
         End Try
@@ -610,12 +613,15 @@ Partial Public Class CTService
         End Try
     End Sub
     Shared Sub openDevice()
+        ' This thread's own communicator, closed when the thread ends, even after the arrays are reset.
+        Dim communicator As PacketCommunicator = Nothing
         Try
             Dim packetDeviceNumber = Integer.Parse(Thread.CurrentThread.Name)
 
             Dim selectedDevice As LivePacketDevice = allDevices(packetDeviceNumber)
             ' The snapshot length is 65536 bytes, so whole packets are captured.
             packetCommunicator(packetDeviceNumber) = selectedDevice.Open(65536, PacketDeviceOpenAttributes.None Or PacketDeviceOpenAttributes.MaximumResponsiveness, 0)
+            communicator = packetCommunicator(packetDeviceNumber)
 
 
             'Exit if Device is Invalid
@@ -642,6 +648,8 @@ Partial Public Class CTService
         Catch ex As InvalidOperationException
         Catch E As Exception
             writeError(E)
+        Finally
+            If communicator IsNot Nothing Then communicator.Dispose()
         End Try
 
     End Sub
@@ -684,7 +692,7 @@ Partial Public Class CTService
                     lastSeq = tcp.SequenceNumber
                 ElseIf tcp.DestinationPort = 443 And tcp.Payload.Length > 0 Then
                     ' The ClientHello names its server in clear.
-                    If Not inspectDomain(tcp.Payload.Decode(System.Text.Encoding.ASCII)) Then
+                    If Not inspectDomain(serverName(tcp.Payload.Decode(System.Text.Encoding.GetEncoding(28591)))) Then
                         packetCommunicator(deviceNumber).SendPacket(BuildClientReset(packet))
                         packetCommunicator(deviceNumber).SendPacket(BuildServerReset(packet))
                     End If
@@ -694,6 +702,21 @@ Partial Public Class CTService
             writeError(E)
         End Try
     End Sub
+    ''' <summary>
+    ''' The name in a ClientHello's server_name extension, or "" when the segment holds none. The
+    ''' extension is found by its lengths: its type 0, its length, the list's length, the name's
+    ''' type 0, the name's length and the name, so a ClientHello sent in several segments is read too.
+    ''' </summary>
+    Shared Function serverName(ByVal segment As String) As String
+        Dim word = Function(at As Integer) AscW(segment(at)) * 256 + AscW(segment(at + 1))
+        For at As Integer = 0 To segment.Length - 9
+            Dim size As Integer = word(at + 7)
+            If word(at) = 0 And word(at + 2) = size + 5 And word(at + 4) = size + 3 And segment(at + 6) = ChrW(0) And at + 9 + size <= segment.Length Then
+                Return segment.Substring(at + 9, size)
+            End If
+        Next
+        Return ""
+    End Function
     Shared Function DNSSendFakeAnswer(ByVal packet As Packet, ByVal domain As String) As Packet
         Dim ethernetLayer1 As New EthernetLayer
         Dim ipV4Layer1 As New IpV4Layer
@@ -927,7 +950,7 @@ Partial Public Class CTService
 
         tcpLayer1.SourcePort = packet.Ethernet.IpV4.Tcp.DestinationPort
         tcpLayer1.DestinationPort = packet.Ethernet.IpV4.Tcp.SourcePort
-        tcpLayer1.SequenceNumber = packet.Ethernet.IpV4.Tcp.AcknowledgmentNumber + 837
+        tcpLayer1.SequenceNumber = packet.Ethernet.IpV4.Tcp.AcknowledgmentNumber + 368
         tcpLayer1.AcknowledgmentNumber = packet.Ethernet.IpV4.Tcp.SequenceNumber + packet.Ethernet.IpV4.Tcp.Payload.Length
         tcpLayer1.ControlBits = TcpControlBits.Fin Or TcpControlBits.Acknowledgment
         tcpLayer1.Window = 100
@@ -1030,9 +1053,9 @@ Partial Public Class CTService
         For Each p In processes
             Try
                 For Each app In finalAppsBlockList
-                    ' The listed entry may be a full path or a bare file name. "C:\Games\foo.exe"
-                    ' matches process "foo" regardless of case.
-                    If (app.EndsWith(p.ProcessName + ".exe", StringComparison.CurrentCultureIgnoreCase)) Then
+                    ' The listed entry may be a full path or a bare file name, and its whole file name
+                    ' must match: "C:\Games\foo.exe" matches process "foo" regardless of case, not "oo".
+                    If (("\" + app).EndsWith("\" + p.ProcessName + ".exe", StringComparison.CurrentCultureIgnoreCase)) Then
                         unixNow = (Date.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds
                         ' Kill can fail for access or an already-exited process. The catch skips
                         ' to the next process so one failure does not stop the scan.

@@ -92,6 +92,9 @@ Public Class JobTests
         Assert.False(Service.inspectDomain("img.wild.test"))
         Assert.False(Service.inspectDomain("allowed.blocked.test"))
         Assert.True(Service.inspectDomain("other.test"))
+        ' A name that holds a blocked one, or differs from it only where it has a dot, is let through.
+        Assert.True(Service.inspectDomain("notblocked.test"))
+        Assert.True(Service.inspectDomain("blockedxtest"))
 
         WritePolicy(Policy(timer:="1", groups:="A", exceptionsOn:="1"))
         Reload()

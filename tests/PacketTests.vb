@@ -46,6 +46,15 @@ Public Class PacketTests
         Return replies
     End Function
 
+    ''' <summary>
+    ''' A TLS 1.3 ClientHello with one cipher suite and two extensions, the server name second.
+    ''' </summary>
+    Private Shared Function Hello(ByVal name As String) As String
+        Dim body As String = ChrW(3) & ChrW(3) & New String("r"c, 32) & ChrW(0) & ChrW(0) & ChrW(2) & ChrW(19) & ChrW(1) & ChrW(1) & ChrW(0) & ChrW(0) & ChrW(name.Length + 13) &
+            ChrW(0) & ChrW(23) & ChrW(0) & ChrW(0) & ChrW(0) & ChrW(0) & ChrW(0) & ChrW(name.Length + 5) & ChrW(0) & ChrW(name.Length + 3) & ChrW(0) & ChrW(0) & ChrW(name.Length) & name
+        Return ChrW(22) & ChrW(3) & ChrW(1) & ChrW(0) & ChrW(body.Length + 4) & ChrW(1) & ChrW(0) & ChrW(0) & ChrW(body.Length) & body
+    End Function
+
     <Fact> Public Sub AQueryForARefusedNameGetsTheRedirectAddressAndAnAllowedOneNothing()
         ' A query cut short before its question is logged, and the capture goes on.
         Dim truncated As Packet = Frame("127.0.0.1", "127.0.0.53", New UdpLayer With {.SourcePort = 40005, .DestinationPort = 53}, New PayloadLayer With {.Data = New Datagram({0, 1, 0})})
@@ -74,15 +83,14 @@ Public Class PacketTests
     <Fact> Public Sub AClientHelloNamingARefusedServerResetsBothSidesAndAnAllowedOneNothing()
         Dim synAck As Packet = Segment("127.0.0.3", "127.0.0.1", New TcpLayer With {.SourcePort = 443, .DestinationPort = 40003, .SequenceNumber = 5000, .AcknowledgmentNumber = 2001,
                                        .ControlBits = TcpControlBits.Synchronize Or TcpControlBits.Acknowledgment})
-        Dim hello As String = ChrW(22) & ChrW(3) & ChrW(1) & ChrW(0) & ChrW(60) & ChrW(1) & ChrW(0) & ChrW(0) & ChrW(56) & ChrW(0) & ChrW(16)
         Dim blocked As Packet = Segment("127.0.0.1", "127.0.0.3", New TcpLayer With {.SourcePort = 40003, .DestinationPort = 443, .SequenceNumber = 2001,
-                                        .ControlBits = TcpControlBits.Acknowledgment Or TcpControlBits.Push}, hello & "www.blocked.test")
+                                        .ControlBits = TcpControlBits.Acknowledgment Or TcpControlBits.Push}, Hello("www.blocked.test"))
         Dim allowed As Packet = Segment("127.0.0.1", "127.0.0.3", New TcpLayer With {.SourcePort = 40004, .DestinationPort = 443, .SequenceNumber = 2001,
-                                        .ControlBits = TcpControlBits.Acknowledgment Or TcpControlBits.Push}, hello & "other.test")
+                                        .ControlBits = TcpControlBits.Acknowledgment Or TcpControlBits.Push}, Hello("notblocked.test"))
         Dim resets As List(Of TcpDatagram) = Exchange(synAck, blocked, allowed).Select(Function(p) p.Ethernet.IpV4.Tcp).ToList()
         Assert.Equal(2, resets.Count)
         Assert.All(resets, Sub(t) Assert.Equal(TcpControlBits.Reset, t.ControlBits))
         Assert.Equal({443US, 443US}, {resets(0).DestinationPort, resets(1).SourcePort})
-        Assert.Equal({CUInt(2001 + hello.Length + 16), 5001UI}, resets.Select(Function(t) t.SequenceNumber))
+        Assert.Equal({CUInt(2001 + Hello("www.blocked.test").Length), 5001UI}, resets.Select(Function(t) t.SequenceNumber))
     End Sub
 End Class

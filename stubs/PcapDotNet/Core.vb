@@ -73,9 +73,12 @@ Namespace Core
     End Class
 
     Public Class PacketCommunicator
+        Implements IDisposable
+
         ''' <summary>
         ''' libpcap on Linux goes on waiting past the read timeout, so ReceivePacket waits for it
-        ''' itself, through SharpPcap's own poll of the device.
+        ''' itself, through SharpPcap's own poll of the device. With no timeout it waits there too:
+        ''' a thread aborted inside libpcap's read would keep the handle from being closed.
         ''' </summary>
         Private Shared ReadOnly pollFileDescriptor As Reflection.MethodInfo =
             GetType(PcapDevice).GetMethod("PollFileDescriptor", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
@@ -116,7 +119,7 @@ Namespace Core
         Public Function ReceivePacket(ByRef packet As Packet) As PacketCommunicatorReceiveResult
             Dim header As IntPtr
             Dim data As IntPtr
-            If readTimeout > 0 AndAlso Not pollFileDescriptor.Invoke(device, {readTimeout}) Then
+            If Not pollFileDescriptor.Invoke(device, {If(readTimeout > 0, readTimeout, -1)}) Then
                 Return PacketCommunicatorReceiveResult.Timeout
             End If
             Select Case device.GetNextPacketPointers(header, data)
@@ -134,6 +137,10 @@ Namespace Core
 
         Public Sub SendPacket(ByVal packet As Packet)
             device.SendPacket(packet.Data, packet.Data.Length)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            device.Close()
         End Sub
     End Class
 End Namespace
