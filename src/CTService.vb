@@ -249,20 +249,19 @@ Partial Public Class CTService
         engine()
     End Sub
     ''' <summary>
-    ''' Returns False only when the domain matches a block pattern and no exception pattern. A
-    ''' pattern matches the whole name or its end after a dot, and only its "*" stands for any text.
-    ''' It returns True when nothing matches, when the list is empty, and when matching throws.
+    ''' Returns False only when the domain matches a block pattern and no exception pattern. It
+    ''' returns True when nothing matches, when the list is empty, and when matching throws.
     ''' </summary>
     Shared Function inspectDomain(ByVal domain As String) As Boolean
         Try
             domain = domain.ToLower()
             For Each host In finalSiteBlockList
-                If Not String.IsNullOrEmpty(host) And Not StrComp(domain, "focuslock.example") = 0 And Regex.IsMatch(domain, "(^|\.)(www\.)?" + Regex.Escape(host).Replace("\(\.\*\)", "(.*)") + "$") Then
+                If Not String.IsNullOrEmpty(host) And Not StrComp(domain, "focuslock.example") = 0 And Regex.IsMatch(domain, namePattern(host)) Then
                     If exceptionsEnabled = 1 Then
                         For Each exception In finalExceptionList
                             ' Exceptions are consulted only after a block pattern has matched, and
                             ' only while exceptionsEnabled is 1.
-                            If Not String.IsNullOrEmpty(exception) And Regex.IsMatch(domain, "(^|\.)(www\.)?" + Regex.Escape(exception).Replace("\(\.\*\)", "(.*)") + "$") Then
+                            If Not String.IsNullOrEmpty(exception) And Regex.IsMatch(domain, namePattern(exception)) Then
                                 Return True
                             End If
                         Next
@@ -275,6 +274,13 @@ Partial Public Class CTService
         End Try
 
         Return True
+    End Function
+    ''' <summary>
+    ''' The regex for a site or exception entry: it matches the whole name or its end after a dot,
+    ''' and only the entry's "*", stored as "(.*)", stands for any text.
+    ''' </summary>
+    Shared Function namePattern(ByVal entry As String) As String
+        Return "(^|\.)(www\.)?" + Regex.Escape(entry).Replace("\(\.\*\)", "(.*)") + "$"
     End Function
     Shared Sub loadSettings()
         Dim data As String = ""
