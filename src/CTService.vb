@@ -731,12 +731,12 @@ Partial Public Class CTService
 
         ' Ethernet and IP source and destination are swapped, so the reply appears to come from
         ' the DNS server the query was sent to.
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
         ethernetLayer1.EtherType = EthernetType.IpV4
 
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -776,25 +776,25 @@ Partial Public Class CTService
         ' Compression is off, so names are written in full in both the query and answer sections.
         dnsLayer.DomainNameCompressionMode = DnsDomainNameCompressionMode.[Nothing]
 
-        Dim builder1 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               udpLayer1,
                                               dnsLayer
                                           })
-        Return builder1.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     Shared Function BuildServerAck(ByVal packet As Packet) As Packet
         Dim ethernetLayer1 As New EthernetLayer
         Dim ipV4Layer1 As New IpV4Layer
         Dim tcpLayer1 As New TcpLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
         ethernetLayer1.EtherType = EthernetType.IpV4
 
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -814,12 +814,12 @@ Partial Public Class CTService
         tcpLayer1.UrgentPointer = 0
         tcpLayer1.Options = TcpOptions.None
 
-        Dim builder2 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1
                                           })
-        Return builder2.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     ''' <summary>
     ''' Answers the client's SYN as if it came from the server. The ack is the client's seq+1, and
@@ -830,11 +830,11 @@ Partial Public Class CTService
         Dim ipV4Layer1 As New IpV4Layer
         Dim tcpLayer1 As New TcpLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
         ethernetLayer1.EtherType = EthernetType.IpV4
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -848,12 +848,12 @@ Partial Public Class CTService
         tcpLayer1.Window = 15544
         tcpLayer1.UrgentPointer = 0
         tcpLayer1.Options = TcpOptions.None
-        Dim builder3 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1
                                           })
-        Return builder3.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     ''' <summary>
     ''' Unlike the other builders, this keeps the original direction. It is a reset from the client
@@ -865,11 +865,11 @@ Partial Public Class CTService
         Dim tcpLayer1 As New TcpLayer
         Dim payloadLayer1 As New PayloadLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Source.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.EtherType = 0
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
+        ethernetLayer1.Source = packet.Ethernet.Source
+        ethernetLayer1.Destination = packet.Ethernet.Destination
+        ethernetLayer1.EtherType = EthernetType.None
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Source
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Destination
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -884,13 +884,13 @@ Partial Public Class CTService
         tcpLayer1.Options = TcpOptions.None
         payloadLayer1.Data =
             New Datagram(System.Text.Encoding.ASCII.GetBytes("Blocked by Focus Guard."))
-        Dim builder5 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1,
                                               payloadLayer1
                                           })
-        Return builder5.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     Shared Function BuildServerHTTPOK(ByVal packet As Packet) As Packet
         Dim headers As String = "HTTP/1.1 200 OK" + vbCrLf +
@@ -907,11 +907,11 @@ Partial Public Class CTService
         Dim tcpLayer1 As New TcpLayer
         Dim payloadLayer1 As New PayloadLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
-        ethernetLayer1.EtherType = 0
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
+        ethernetLayer1.EtherType = EthernetType.None
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -929,25 +929,25 @@ Partial Public Class CTService
         tcpLayer1.Options = TcpOptions.None
 
         payloadLayer1.Data = New Datagram(System.Text.Encoding.ASCII.GetBytes(headers + messageBody))
-        Dim builder5 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1,
                                               payloadLayer1
                                           })
-        Return builder5.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     Shared Function BuildServerFin(ByVal packet As Packet) As Packet
         Dim ethernetLayer1 As New EthernetLayer
         Dim ipV4Layer1 As New IpV4Layer
         Dim tcpLayer1 As New TcpLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
-        ethernetLayer1.EtherType = 0
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
+        ethernetLayer1.EtherType = EthernetType.None
 
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -963,12 +963,12 @@ Partial Public Class CTService
         tcpLayer1.UrgentPointer = 0
         tcpLayer1.Options = TcpOptions.None
 
-        Dim builder2 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1
                                           })
-        Return builder2.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     Shared Function BuildServerReset(ByVal packet As Packet) As Packet
         Dim ethernetLayer1 As New EthernetLayer
@@ -976,12 +976,12 @@ Partial Public Class CTService
         Dim tcpLayer1 As New TcpLayer
         Dim payloadLayer1 As New PayloadLayer
 
-        ethernetLayer1.Source = New MacAddress(packet.Ethernet.Destination.ToString())
-        ethernetLayer1.Destination = New MacAddress(packet.Ethernet.Source.ToString())
-        ethernetLayer1.EtherType = 0
+        ethernetLayer1.Source = packet.Ethernet.Destination
+        ethernetLayer1.Destination = packet.Ethernet.Source
+        ethernetLayer1.EtherType = EthernetType.None
 
-        ipV4Layer1.Source = New IpV4Address(packet.Ethernet.IpV4.Destination.ToString())
-        ipV4Layer1.CurrentDestination = New IpV4Address(packet.Ethernet.IpV4.Source.ToString())
+        ipV4Layer1.Source = packet.Ethernet.IpV4.Destination
+        ipV4Layer1.CurrentDestination = packet.Ethernet.IpV4.Source
         ipV4Layer1.Fragmentation = IpV4Fragmentation.None
         ipV4Layer1.Identification = packet.Ethernet.IpV4.Identification
         ipV4Layer1.Options = IpV4Options.None
@@ -1000,13 +1000,13 @@ Partial Public Class CTService
         tcpLayer1.UrgentPointer = 0
         tcpLayer1.Options = TcpOptions.None
         payloadLayer1.Data = New Datagram(System.Text.Encoding.ASCII.GetBytes("Blocked by Focus Guard."))
-        Dim builder5 As New PacketBuilder(New ILayer() {
+        Dim builder As New PacketBuilder(New ILayer() {
                                               ethernetLayer1,
                                               ipV4Layer1,
                                               tcpLayer1,
                                               payloadLayer1
                                           })
-        Return builder5.Build(DateTime.Now)
+        Return builder.Build(DateTime.Now)
     End Function
     Shared Sub writeError(ByVal e As Exception)
         Try
