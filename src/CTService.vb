@@ -678,7 +678,7 @@ Partial Public Class CTService
                 If dns.IsQuery AndAlso dns.Queries.Count > 0 Then
                     Dim domain As String = dns.Queries(0).DomainName.ToString()
                     If Not inspectDomain(domain) Then
-                        packetCommunicator(deviceNumber).SendPacket(DNSSendFakeAnswer(packet, domain))
+                        packetCommunicator(deviceNumber).SendPacket(BuildDnsFakeAnswer(packet, domain))
                     End If
                 End If
             ElseIf ip.Protocol = IpV4Protocol.Tcp Then
@@ -723,7 +723,7 @@ Partial Public Class CTService
         Next
         Return ""
     End Function
-    Shared Function DNSSendFakeAnswer(ByVal packet As Packet, ByVal domain As String) As Packet
+    Shared Function BuildDnsFakeAnswer(ByVal packet As Packet, ByVal domain As String) As Packet
         Dim ethernetLayer1 As New EthernetLayer
         Dim ipV4Layer1 As New IpV4Layer
         Dim udpLayer1 As New UdpLayer
@@ -743,8 +743,8 @@ Partial Public Class CTService
         ipV4Layer1.Ttl = 100
         ipV4Layer1.TypeOfService = 0
 
-        udpLayer1.SourcePort = packet.Ethernet.IpV4.Tcp.DestinationPort
-        udpLayer1.DestinationPort = packet.Ethernet.IpV4.Tcp.SourcePort
+        udpLayer1.SourcePort = packet.Ethernet.IpV4.Udp.DestinationPort
+        udpLayer1.DestinationPort = packet.Ethernet.IpV4.Udp.SourcePort
 
         ' The reply must carry the query's DNS Id, or the resolver will not pair it with its
         ' request.

@@ -321,9 +321,6 @@ Namespace Packets.IpV4
             End Get
         End Property
 
-        ''' <summary>
-        ''' Read at the payload's offset whatever the protocol field says, as Udp is.
-        ''' </summary>
         Public ReadOnly Property Tcp As TcpDatagram
             Get
                 Return New TcpDatagram(Buffer, Offset + HeaderLength, PayloadLength)
@@ -397,7 +394,10 @@ Namespace Packets.Transport
         End Function
     End Class
 
-    Public Class TcpDatagram
+    ''' <summary>
+    ''' The ports, which TCP and UDP keep in the same place.
+    ''' </summary>
+    Public MustInherit Class TransportDatagram
         Inherits Datagram
 
         Friend Sub New(ByVal buffer() As Byte, ByVal offset As Integer, ByVal length As Integer)
@@ -415,6 +415,14 @@ Namespace Packets.Transport
                 Return Word(2)
             End Get
         End Property
+    End Class
+
+    Public Class TcpDatagram
+        Inherits TransportDatagram
+
+        Friend Sub New(ByVal buffer() As Byte, ByVal offset As Integer, ByVal length As Integer)
+            MyBase.New(buffer, offset, length)
+        End Sub
 
         Public ReadOnly Property SequenceNumber As UInteger
             Get
@@ -452,7 +460,7 @@ Namespace Packets.Transport
     End Class
 
     Public Class UdpDatagram
-        Inherits Datagram
+        Inherits TransportDatagram
 
         Friend Sub New(ByVal buffer() As Byte, ByVal offset As Integer, ByVal length As Integer)
             MyBase.New(buffer, offset, length)
