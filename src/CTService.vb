@@ -148,7 +148,7 @@ Partial Public Class CTService
     ''' Clears cached lookups so hosts-file changes apply at once. The return value is ignored.
     ''' </summary>
     Shared Sub flushDNS()
-        Dim ret As UInt32 = DnsFlushResolverCache()
+        DnsFlushResolverCache()
     End Sub
     ' Start of the entire application.
     Protected Overrides Sub OnStart(ByVal args() As String)
@@ -528,8 +528,8 @@ Partial Public Class CTService
         Try
             ' DatePart with vbSunday returns 1..7, so the digit is 0..6. On Sunday, Integer.Parse
             ' drops the leading zero, and both sides lose it equally. Sunday 09:15 becomes 915.
-            Dim ws1 As String = DatePart(DateInterval.Weekday, Date.Today, vbSunday, vbFirstJan1) - 1
-            Dim nowString = ws1 + Now.Hour.ToString("00") + Now.Minute.ToString("00")
+            Dim weekdayDigit As String = DatePart(DateInterval.Weekday, Date.Today, vbSunday, vbFirstJan1) - 1
+            Dim nowString = weekdayDigit + Now.Hour.ToString("00") + Now.Minute.ToString("00")
             Dim nowNumber As Integer = Integer.Parse(nowString)
 
             ' Groups are tested in the order A, B, C and the first hit wins, so only one group is
@@ -626,7 +626,7 @@ Partial Public Class CTService
 
             Dim selectedDevice As LivePacketDevice = allDevices(packetDeviceNumber)
             ' The snapshot length is 65536 bytes, so whole packets are captured.
-            packetCommunicator(packetDeviceNumber) = selectedDevice.Open(65536, PacketDeviceOpenAttributes.None Or PacketDeviceOpenAttributes.MaximumResponsiveness, 0)
+            packetCommunicator(packetDeviceNumber) = selectedDevice.Open(65536, PacketDeviceOpenAttributes.MaximumResponsiveness, 0)
             communicator = packetCommunicator(packetDeviceNumber)
 
 

@@ -51,7 +51,6 @@ Namespace Core
     End Class
 
     <Flags()> Public Enum PacketDeviceOpenAttributes
-        None = 0
         MaximumResponsiveness = 16
     End Enum
 
