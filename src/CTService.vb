@@ -474,12 +474,9 @@ Partial Public Class CTService
                             appsBlockList.Add(app)
                         Next
                     End If
-                Else
-                    siteBlockList.Clear()
-                    appsBlockList.Clear()
                 End If
             Else
-                ' getState returns 0 on no match or error, which falls to Case Else and blocks
+                ' getState returns 0 on no match or error, which matches no Case and blocks
                 ' nothing.
                 state = getState() 'Only checks the schedule (not timer-overrides) when the timer is off.
 
@@ -505,9 +502,6 @@ Partial Public Class CTService
                         For Each app In appsGC
                             appsBlockList.Add(app)
                         Next
-                    Case Else
-                        siteBlockList.Clear()
-                        appsBlockList.Clear()
                 End Select
 
             End If

@@ -59,8 +59,8 @@ Public Class PacketTests
         ' A query cut short before its question is logged, and the capture goes on.
         Dim truncated As Packet = Frame("127.0.0.1", "127.0.0.53", New UdpLayer With {.SourcePort = 40005, .DestinationPort = 53}, New PayloadLayer With {.Data = New Datagram({0, 1, 0})})
         Dim answer As Packet = Assert.Single(Exchange(truncated, Query("www.blocked.test", 40000), Query("other.test", 40001)))
-        Assert.Equal(53, answer.Ethernet.IpV4.Tcp.SourcePort)
-        Assert.Equal(40000, answer.Ethernet.IpV4.Tcp.DestinationPort)
+        Assert.Equal(53, answer.Ethernet.IpV4.Udp.SourcePort)
+        Assert.Equal(40000, answer.Ethernet.IpV4.Udp.DestinationPort)
         Assert.Equal(40000, answer.Ethernet.IpV4.Udp.Dns.Id)
         Assert.False(answer.Ethernet.IpV4.Udp.Dns.IsQuery)
         ' The answer's TTL 300, its length 4 and the address 10.20.30.42 close the frame.
